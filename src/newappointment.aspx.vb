@@ -221,7 +221,7 @@ Public Class NewAppointmentPage
                             recentMonth = 12 + recentMonth
                         End If
 
-                        Dim recentDay = DateDiff(DateInterval.Month, DOB.AddYears(recentYear).AddMonths(recentMonth), Date.Today)
+                        Dim recentDay = DateDiff(DateInterval.Day, DOB.AddYears(recentYear).AddMonths(recentMonth), Date.Today)
                         txtAgeDays.Value = recentDay.ToString()
                         txtAgeMonths.Value = recentMonth.ToString()
                         txtAgeYears.Value = recentYear.ToString()
@@ -834,6 +834,7 @@ Public Class NewAppointmentPage
             cmbSalutation.DataTextField = "SaAlias"
             cmbSalutation.DataValueField = "SaCode"
             cmbSalutation.DataBind()
+            cmbSalutation.Items.Insert(0, New ListItem("--Select--", 0))
             dtDialVisit = _DialBLL.GetDialysisVisits(visitSlNo, "")
 
             If dtDialVisit.Rows.Count <= 0 Then
@@ -914,7 +915,7 @@ Public Class NewAppointmentPage
                     recentMonth = 12 + recentMonth
                 End If
 
-                Dim recentDay = DateDiff(DateInterval.Month, DOB.AddYears(recentYear).AddMonths(recentMonth), Date.Today)
+                Dim recentDay = DateDiff(DateInterval.Day, DOB.AddYears(recentYear).AddMonths(recentMonth), Date.Today)
                 txtAgeDays.Value = recentDay.ToString()
                 txtAgeMonths.Value = recentMonth.ToString()
                 txtAgeYears.Value = recentYear.ToString()

@@ -1,9 +1,11 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="NewAppointment.aspx.vb" Inherits="NewAppointmentPage" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="NewAppointment.aspx.vb" Inherits="NewAppointmentPage" %>
 
 <html>
 <head>
     <script src="../Jscript/Dialysis/NewAppointment.js" type="text/javascript"></script>
     <script src="../Scripts Infragistics/jquery-1.4.2.js" type="text/javascript"></script>
+    <script src="../Scripts Infragistics/jquery-ui.js" type="text/javascript"></script>
+    <link href="../Scripts Infragistics/jquery-ui.css" rel="stylesheet" />
     <script src="../Windows Services/js/jquery.timepicker.js" type="text/javascript"></script>
     <link href="../Windows Services/js/jquery.timepicker.css" rel="stylesheet" />
     <style type="text/css">
@@ -127,12 +129,17 @@
                 </asp:UpdateProgress>
                 <div id="divMessage" class="divNormalMessage" style="display: none">
                 </div>
+                <div id="divPatientMessage" class="divNormalMessage" style="display: none">
+                    <div id="divPMessage"></div>
+                    <input type="button" id="btnMsgOK" value="OK" onclick="$('#divPatientMessage').hide();" />
+                    <input type="button" id="btnMsgClose" value="Close" onclick="$('#divPatientMessage').hide();" />
+                </div>
 
 
                 <input type="button" id="btnConfirmAppDuplication" runat="server" style="display: none;" />
 
 
-                <asp:UpdatePanel ID="UpdatePanel2" runat="server" style="box-sizing:border-box">
+                <asp:UpdatePanel ID="UpdatePanel2" runat="server">
                     <ContentTemplate>
                         <div id="SearchListDiv" runat="server">
                             <div id="divPatientGrid" style="overflow: auto; width: 100%; /*height: 405px; */ padding: 0px; height: 304px;">

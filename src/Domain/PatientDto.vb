@@ -1,0 +1,18 @@
+Namespace Cylaza.Mediware.CAS.Domain
+    Public Class PatientDto
+        Public Property PtNo As String = ""
+        Public Property SalutationCode As String = ""
+        Public Property PtFullName As String = ""
+        Public Property PtGender As String = ""
+        Public Property PtDOB As DateTime
+        Public Property PtMobile As String = ""
+        Public Property PtEmail As String = ""
+        Public Property PtAddress1 As String = ""
+        Public Property PtAddress2 As String = ""
+        Public Property PtAddress3 As String = ""
+        Public Property PtAddress4 As String = ""
+        Public Property PrAdd1 As String = ""
+        Public Property PrAdd2 As String = ""
+        Public Property PatientType As String = ""
+    End Class
+End Namespace
