@@ -69,4 +69,5 @@ function Datepicker() {
 function pageLoad() {
     Datepicker();
     showreftxt();
+    ChangeDisable($('#chkreference'));
 }
