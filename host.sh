@@ -62,8 +62,9 @@ CONF
     nginx -c "$RUN/nginx.conf" &
     NGINX_PID=$!
     trap stop EXIT
+    trap "exit 1" INT TERM
     for _ in $(seq 120); do
-        curl -sf -o /dev/null "$URL/stubs/SignIn.aspx" && return 0
+        curl -sf --max-time 10 -o /dev/null "$URL/stubs/SignIn.aspx" && return 0
         sleep 1
     done
     echo "the site did not start: see .run/fastcgi.log" >&2

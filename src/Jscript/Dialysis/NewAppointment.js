@@ -66,8 +66,10 @@ function Datepicker() {
 }
 
 // ASP.NET AJAX calls pageLoad after the page loads and after each partial postback, which renders the search box anew.
+// A server button of type submit posts back by its onclick (__doPostBack); its default, submitting the form, would post back again.
 function pageLoad() {
     Datepicker();
     showreftxt();
     ChangeDisable($('#chkreference'));
+    $('button[type=submit]').off('click.postback').on('click.postback', function (e) { e.preventDefault(); });
 }
