@@ -28,10 +28,10 @@ setup() {
     chmod +x "$RUN/bin/vbnc"
 
     service postgresql start
-    su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname = 'dialysis'\"" | grep -q 1 ||
-        su postgres -c "psql -qc \"CREATE ROLE dialysis LOGIN PASSWORD 'dialysis'\""
-    su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'dialysis'\"" | grep -q 1 ||
-        su postgres -c "psql -qc 'CREATE DATABASE dialysis OWNER dialysis'"
+    su - postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname = 'dialysis'\"" | grep -q 1 ||
+        su - postgres -c "psql -qc \"CREATE ROLE dialysis LOGIN PASSWORD 'dialysis'\""
+    su - postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'dialysis'\"" | grep -q 1 ||
+        su - postgres -c "psql -qc 'CREATE DATABASE dialysis OWNER dialysis'"
     psql -q -v ON_ERROR_STOP=1 -f db/schema.sql -f db/sample.sql
 }
 
