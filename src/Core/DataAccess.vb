@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports Cylaza.Mediware.CAS.Domain
-
 Namespace Cylaza.Mediware.CAS.Core
     ''' <summary>Runs SQL against the connection string "Dialysis" of web.config; values go in as @p0, @p1, ...</summary>
     Friend Module DataAccess

@@ -1,5 +1,3 @@
-Imports Cylaza.Mediware.CAS.Domain
-
 Namespace Cylaza.Mediware.CAS.Core
     Public Class DialysisBLL
         ' The columns of dial_booking that a save writes, each named as the DialAppoinment property that holds it.

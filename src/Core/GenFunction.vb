@@ -1,7 +1,3 @@
-Imports System.Configuration
-Imports System.Globalization
-Imports System.IO
-
 Namespace Cylaza.Mediware.CAS.Core
     Public Class GenFunction
         ''' <summary>Sends a request whose session has no user to the sign-in page (appSettings SignInUrl), which returns to it after.</summary>

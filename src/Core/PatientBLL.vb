@@ -1,5 +1,3 @@
-Imports Cylaza.Mediware.CAS.Domain
-
 Namespace Cylaza.Mediware.CAS.Core
     Public Class PatientBLL
         Private Shared ReadOnly Columns As New Dictionary(Of String, String) From {{"PtNo", "pt_no"}}

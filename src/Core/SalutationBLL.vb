@@ -1,5 +1,3 @@
-Imports Cylaza.Mediware.CAS.Domain
-
 Namespace Cylaza.Mediware.CAS.Core
     Public Class SalutationBLL
         Private Shared ReadOnly Columns As New Dictionary(Of String, String) From {{"Active", "active"}}

@@ -1,5 +1,3 @@
-Imports Cylaza.Mediware.CAS.Domain
-
 Namespace Cylaza.Mediware.CAS.Core
     Public Class SettingsBLL
         Public Function GetHospitalSettings() As HospitalSettingsDto
