@@ -213,6 +213,7 @@ Public Class NewAppointmentPage
                     If DateDiff(DateInterval.Day, DOB, Date.Today) <> 0 Then
                         Dim recentYear = DateDiff(DateInterval.Year, DOB, Date.Today)
                         Dim recentMonth = DateDiff(DateInterval.Month, DOB.AddYears(recentYear), Date.Today)
+                        If DOB.AddYears(recentYear).AddMonths(recentMonth) > Date.Today Then recentMonth = recentMonth - 1
 
                         'It may happen that months are negative
                         'In this case we need to make adjustments
@@ -478,6 +479,7 @@ Public Class NewAppointmentPage
             Return objReturn
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & "", ex, "", "")
+            _genFun.RunScript(Me, "ShowError('Error','Failed to Display FillFreeSlots.')", False)
             Return "Failed to Display FillFreeSlots."
         End Try
     End Function
@@ -506,7 +508,7 @@ Public Class NewAppointmentPage
     End Sub
 
     Public Function IsEmail([email] As String) As Boolean
-        Static emailRegex As New System.Text.RegularExpressions.Regex("^[_a-z0-9-]+(.[a-z0-9-]+)@[a-z0-9-]+(.[a-z0-9-]+)*(.[a-z]{2,4})$")
+        Static emailRegex As New System.Text.RegularExpressions.Regex("^[_a-z0-9-]+(.[a-z0-9-]+)@[a-z0-9-]+(.[a-z0-9-]+)*(.[a-z]{2,4})$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         Return emailRegex.IsMatch([email])
     End Function
 
@@ -684,6 +686,10 @@ Public Class NewAppointmentPage
                             .DBN_SLNO = Request("AppSerial").Trim
                             .DBC_REMARKS = "Cancelled From Cut operation"
                             datDelete = _DialBLL.CancelAppoinmentShedule(_DialDTO)
+                            If Not datDelete Then
+                                _genFun.RunScript(Me, "ShowError('Error','Saved, but the appointment that was cut is not cancelled')", False)
+                                Exit Sub
+                            End If
 
                         End If
                         _genFun.RunScript(Me, "ShowError('Info','Data saved successfully')", False)
@@ -696,6 +702,7 @@ Public Class NewAppointmentPage
                 End With
             Catch ex As Exception
                 _genFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name & " , " & "Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl & "", ex, "", "")
+                _genFun.RunScript(Me, "ShowError('Error','Failed to Save Appointment Details.')", False)
             Finally
 
                 DivDisplay()
@@ -907,6 +914,7 @@ Public Class NewAppointmentPage
 
                 Dim recentYear = DateDiff(DateInterval.Year, DOB, Date.Today)
                 Dim recentMonth = DateDiff(DateInterval.Month, DOB.AddYears(recentYear), Date.Today)
+                If DOB.AddYears(recentYear).AddMonths(recentMonth) > Date.Today Then recentMonth = recentMonth - 1
 
                 'It may happen that months are negative
                 'In this case we need to make adjustments
@@ -957,7 +965,7 @@ Public Class NewAppointmentPage
                 If _PatientBLL.GetPatientMessage(Patient.PtNo.Trim, msg) Then
                     If msg.Trim.Length > 0 Then
                         btnSaveAppointment.Visible = False
-                        RunScript("$('#divPMessage').html('" & StrConv(msg, VbStrConv.ProperCase) & "');")
+                        RunScript("$('#divPMessage').html('" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(StrConv(msg, VbStrConv.ProperCase))) & "');")
                         RunScript("$('#divPatientMessage').show();")
                         RunScript("$('#btnMsgOK').hide();")
                         RunScript("$('#btnMsgClose').show();")
@@ -966,7 +974,7 @@ Public Class NewAppointmentPage
                 Else
                     If msg.Trim.Length > 0 Then
                         btnSaveAppointment.Visible = True
-                        RunScript("$('#divPMessage').html('" & StrConv(msg, VbStrConv.ProperCase) & "').show();")
+                        RunScript("$('#divPMessage').html('" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(StrConv(msg, VbStrConv.ProperCase))) & "').show();")
                         RunScript("$('#divPatientMessage').show();")
                         RunScript("$('#btnMsgOK').show();")
                         RunScript("$('#btnMsgClose').hide();")

@@ -8,7 +8,10 @@ Public Class EditTests
 
     <Fact>
     Public Sub EditsTheBookingInPlace()
+        Dim dob As DateTime = DateTime.Today.AddYears(-40).AddDays(1)
+        Db.Scalar("UPDATE dial_booking SET dbd_ptdob = @p0 WHERE dbn_slno = 1", dob)
         Dim page As WebForm = WebForm.SignIn(Booking & "07:30-60")
+        page.AssertAge(dob)
         Assert.Equal("JOHN MATHEW", page.Value("txtFirstName"))
         Assert.Equal("First session", page.Value("txtRemarks"))
         Assert.Contains("<option selected=""selected"" value=""D02"">", page.Html)

@@ -37,6 +37,8 @@ Public Class SearchTests
 
     <Fact>
     Public Sub PickingAVisitFillsTheForm()
+        Dim dob As DateTime = DateTime.Today.AddYears(-40).AddDays(1)
+        Db.Scalar("UPDATE patient SET ptd_dob = @p0, ptc_message = 'allergic to heparin, see doctor''s note' WHERE pt_no = '0000000102'", dob)
         Dim page As WebForm = WebForm.SignIn(ScreenTests.Slot & "08:30-30").Click("grdDialList$ctl03$imgEdit")
         Dim form As Dictionary(Of String, String) = page.Fields()
         Assert.Equal("Patient ID: 0000000102", page.Text("lblPatientID"))
@@ -46,11 +48,9 @@ Public Class SearchTests
         Assert.Equal("MARY THOMAS", page.Value("txtFirstName"))
         Assert.Equal("9876500102", form("txtMobile"))
         Assert.Equal("4 Lake View, Aluva, Ernakulam", page.Value("txtAddress"))
-        Assert.Equal("05/07/1985", form("txtDOB"))
-        Dim age As DateTime = New DateTime(1985, 7, 5).AddYears(CInt(form("txtAgeYears"))).AddMonths(CInt(form("txtAgeMonths"))).AddDays(CInt(form("txtAgeDays")))
-        Assert.Equal(DateTime.Today, age)
+        page.AssertAge(dob)
         Assert.Contains(">Completed</td>", page.Html)
-        Assert.Contains("$('#divPMessage').html('Allergic To Heparin')", page.Html)
+        Assert.Contains("$('#divPMessage').html('Allergic To Heparin, See Doctor&#39;s Note')", page.Html)
         Assert.Contains("btnSaveAppointment", page.Html)
         page = WebForm.SignIn(ScreenTests.Slot & "08:30-30").Click("grdDialList$ctl04$imgEdit")
         Assert.Contains("$('#divPMessage').html('Pending Bills To Be Cleared')", page.Html)

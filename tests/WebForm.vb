@@ -71,6 +71,14 @@ Public Class WebForm
         Return Regex.Matches(list, "value=""([^""]*)""").Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList()
     End Function
 
+    ''' <summary>Asserts that the form shows the birth date and the age on today: whole years, whole months, and the days after them.</summary>
+    Public Sub AssertAge(ByVal dob As DateTime)
+        Dim form As Dictionary(Of String, String) = Fields()
+        Assert.Equal(dob.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture), form("txtDOB"))
+        Assert.InRange(CInt(form("txtAgeDays")), 0, 30)
+        Assert.Equal(DateTime.Today, dob.AddYears(CInt(form("txtAgeYears"))).AddMonths(CInt(form("txtAgeMonths"))).AddDays(CInt(form("txtAgeDays"))))
+    End Sub
+
     ''' <summary>The inner text of the element with that id.</summary>
     Public Function Text(ByVal id As String) As String
         Return WebUtility.HtmlDecode(Regex.Match(Html, "id=""" & id & """[^>]*>([^<]*)").Groups(1).Value).Trim()
