@@ -641,8 +641,8 @@ Public Class NewAppointmentPage
                     End If
 
                     Dim DtDialVisits As DataTable
-                    Dim ResDepList As Object
-                    Dim datDelete As Boolean
+                    Dim SaveResult As Object
+                    Dim bCancelled As Boolean
 
                     DtDialVisits = _DialBLL.GetDialysisVisits(Hid_DV_SLNO.Value, "")
 
@@ -678,15 +678,15 @@ Public Class NewAppointmentPage
                         .DBC_EMERGENCYMARK = "Y"
                     End If
 
-                    ResDepList = _DialBLL.SaveDialBooking(_DialDTO)
-                    If ResDepList = "Success" Then
+                    SaveResult = _DialBLL.SaveDialBooking(_DialDTO)
+                    If SaveResult = "Success" Then
 
                         If Not Request("CopyMode") Is Nothing AndAlso Request("CopyMode") = "X" Then
                             .DBC_BOOKCANCEL = "Y"
                             .DBN_SLNO = Request("AppSerial").Trim
                             .DBC_REMARKS = "Cancelled From Cut operation"
-                            datDelete = _DialBLL.CancelAppoinmentShedule(_DialDTO)
-                            If Not datDelete Then
+                            bCancelled = _DialBLL.CancelAppoinmentShedule(_DialDTO)
+                            If Not bCancelled Then
                                 _genFun.RunScript(Me, "ShowError('Error','Saved, but the appointment that was cut is not cancelled')", False)
                                 Exit Sub
                             End If
@@ -695,7 +695,7 @@ Public Class NewAppointmentPage
                         _genFun.RunScript(Me, "ShowError('Info','Data saved successfully')", False)
                         _genFun.RunScript(Me, "window.parent.$('#AppointmentDiv').dialog('close');", False)
                     Else
-                        _genFun.RunScript(Me, "ShowError('Error','" + ResDepList + "')", False)
+                        _genFun.RunScript(Me, "ShowError('Error','" + SaveResult + "')", False)
 
                     End If
 
@@ -879,33 +879,33 @@ Public Class NewAppointmentPage
             lblPatientID.Visible = True
             cmbSalutation.SelectedValue = Patient.SalutationCode
 
-            Dim sTemp As String
-            sTemp = ""
+            Dim sAddress As String
+            sAddress = ""
             If Patient.PtAddress1.Trim.Length > 0 Then
-                sTemp = Patient.PtAddress1.Trim()
+                sAddress = Patient.PtAddress1.Trim()
             End If
             If Patient.PtAddress2.Trim.Length > 0 Then
-                If sTemp.Length > 0 Then
-                    sTemp = sTemp & ", " & Patient.PtAddress2.Trim
+                If sAddress.Length > 0 Then
+                    sAddress = sAddress & ", " & Patient.PtAddress2.Trim
                 Else
-                    sTemp = Patient.PtAddress2.Trim
+                    sAddress = Patient.PtAddress2.Trim
                 End If
             End If
             If Patient.PtAddress3.Trim.Length > 0 Then
-                If sTemp.Length > 0 Then
-                    sTemp = sTemp & ", " & Patient.PtAddress3.Trim
+                If sAddress.Length > 0 Then
+                    sAddress = sAddress & ", " & Patient.PtAddress3.Trim
                 Else
-                    sTemp = Patient.PtAddress3.Trim
+                    sAddress = Patient.PtAddress3.Trim
                 End If
             End If
             If Patient.PtAddress4.Trim.Length > 0 Then
-                If sTemp.Length > 0 Then
-                    sTemp = sTemp & ", " & Patient.PtAddress4.Trim
+                If sAddress.Length > 0 Then
+                    sAddress = sAddress & ", " & Patient.PtAddress4.Trim
                 Else
-                    sTemp = Patient.PtAddress4.Trim
+                    sAddress = Patient.PtAddress4.Trim
                 End If
             End If
-            txtAddress.Value = sTemp
+            txtAddress.Value = sAddress
 
             txtDOB.Value = Patient.PtDOB.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 

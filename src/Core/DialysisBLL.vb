@@ -66,10 +66,10 @@ Namespace Cylaza.Mediware.CAS.Core
             For Each sColumn As String In BookingColumns
                 args.Add(GetType(DialAppoinment).GetProperty(sColumn).GetValue(_DialDTO))
             Next
-            Dim nSlot = GetTable("SELECT count(*) FROM dial_booking WHERE eq_code = @p0 AND dbc_bookcancel = 'N' AND dbn_slno <> @p1 " &
+            Dim nOverlaps = GetTable("SELECT count(*) FROM dial_booking WHERE eq_code = @p0 AND dbc_bookcancel = 'N' AND dbn_slno <> @p1 " &
                                  "AND dbd_bookfrmtime < @p2 AND dbd_booktotime > @p3",
                                  _DialDTO.EQ_CODE, _DialDTO.DBN_SLNO, _DialDTO.DBD_BOOKTOTIME, _DialDTO.DBD_BOOKFRMTIME).Rows(0).Item(0)
-            If nSlot > 0 Then Return "The slot is already booked"
+            If nOverlaps > 0 Then Return "The slot is already booked"
             Dim sParams As String = String.Join(", ", Enumerable.Range(0, args.Count).Select(Function(i) "@p" & i))
             If _DialDTO.EditMode = "E" Then
                 args.Add(_DialDTO.DBN_SLNO)
