@@ -147,12 +147,12 @@ Public Class NewAppointmentPage
                     ControlLock(True)
                     _DialDTO = _DialysisBLL.GetAppoinmentDTO(Request("AppSerial"))
 
-                    If _DialDTO.PT_NO.ToString.Length > 0 Then
-                        lblPatientID.InnerText = "Patient ID: " + _DialDTO.PT_NO.ToString.Trim
+                    If _DialDTO.PT_NO.Length > 0 Then
+                        lblPatientID.InnerText = "Patient ID: " + _DialDTO.PT_NO.Trim
                         lblPatientID.Visible = True
                         txtPatientId.Value = _DialDTO.PT_NO
                         spnupdcont.Visible = True
-                        If _DialDTO.PT_NO.ToString.Trim.Length > 0 Then
+                        If _DialDTO.PT_NO.Trim.Length > 0 Then
                             Dim selDate As DateTime
                             Dim chkDate As DateTime
                             _genFun.ConvertToDate(lblAppDate.InnerText, selDate, "dd/MM/yyyy")
@@ -175,7 +175,7 @@ Public Class NewAppointmentPage
                             Dim _strCode As String = ""
                             Dim _dtPtType As New DataTable
                             Dim dtdetails As New DataTable
-                            dtdetails = _PatientBLL.GetPatientById(_DialDTO.PT_NO.ToString.ToString().Trim(), "", "", "", "")
+                            dtdetails = _PatientBLL.GetPatientById(_DialDTO.PT_NO.Trim(), "", "", "", "")
                             If Not IsNothing(dtdetails) Then
                                 _strCode = dtdetails.Rows(0).Item("PTCODE").ToString
                             End If
@@ -228,7 +228,7 @@ Public Class NewAppointmentPage
                         txtAgeYears.Value = recentYear.ToString()
                     End If
                     DdlGender.SelectedValue = _DialDTO.DBC_PTSEX
-                    If _DialDTO.DBC_CONFIRM.ToString.Trim = "Y" Then
+                    If _DialDTO.DBC_CONFIRM.Trim = "Y" Then
                         chkConfirm.Checked = True
                     Else
                         chkConfirm.Checked = False
@@ -458,9 +458,7 @@ Public Class NewAppointmentPage
                         End If
 
                     End If
-                    Dim nTimeIncrement As Integer
-                    nTimeIncrement = drSchedule("SlotDuation")
-                    tmCurrentTime = tmCurrentTime.AddMinutes(nTimeIncrement)
+                    tmCurrentTime = tmCurrentTime.AddMinutes(drSchedule("SlotDuation"))
 
                 Loop
                 If tmCurrentTime = drSchedule("ToTime") Then
@@ -514,9 +512,7 @@ Public Class NewAppointmentPage
 
     Protected Function SetRowColor(sRowType As String) As Color
 
-        Dim setColor = IIf(sRowType = "R", Color.LightYellow, Color.White)
-
-        Return setColor
+        Return IIf(sRowType = "R", Color.LightYellow, Color.White)
     End Function
 
     Public Sub BindGridColor()
@@ -637,7 +633,7 @@ Public Class NewAppointmentPage
                     strAppOldEndTime = lblAppDate.InnerText & " " & hidoldtotime.Value
                     _genFun.ConvertToDate(strAppOldEndTime, .OldToTime, "dd/MM/yyyy HH:mm")
                     If Request("AppSerial") <> "" AndAlso Request("AppSerial") IsNot Nothing Then
-                        .DBN_SLNO = (Request("AppSerial").Trim())
+                        .DBN_SLNO = Request("AppSerial").Trim()
                     End If
 
                     Dim DtDialVisits As DataTable
@@ -1015,7 +1011,7 @@ Public Class NewAppointmentPage
                     If dtduplication.Rows.Count = 1 Then
                         eqname = dtduplication.Rows(i).Item("EQ_NAME")
                     Else
-                        If eqname.Contains((dtduplication.Rows(i).Item("EQ_NAME"))) = False Then
+                        If eqname.Contains(dtduplication.Rows(i).Item("EQ_NAME")) = False Then
 
 
                             eqname = dtduplication.Rows(i).Item("EQ_NAME") & "," & eqname
